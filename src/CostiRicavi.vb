@@ -91,6 +91,7 @@ Public Class CostiRicavi
 
                 Dim NewCostoRicavo As New CostoRicavoClass
                 With dvRow
+                    NewCostoRicavo.DipendenteID = DipendenteID
                     NewCostoRicavo.ID = CInt(.Item("ID"))
                     NewCostoRicavo.DataDa = DataRiga
                     NewCostoRicavo.CommessaID = CInt(.Item("CommessaID"))
