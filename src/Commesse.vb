@@ -166,7 +166,7 @@ Public Class Commesse
     ''' row edits dtArchivio directly, and the change is written at the next SaveTable.
     ''' </summary>
     Public Function GetCommessaRow(ByVal CodiceCommessa As Integer) As DataRow
-        If Me.dtArchivio Is Nothing Then Me.LoadTable()
+        If Me.dtArchivio Is Nothing OrElse Me.dtArchivio.Rows.Count = 0 Then Me.LoadTable()
 
         ' The filter compares the Double column with the Integer code, so 5 matches a stored 5.0.
         Dim dv As New DataView(Me.dtArchivio, "Codice = " & CodiceCommessa.ToString, String.Empty, DataViewRowState.CurrentRows)
@@ -211,6 +211,8 @@ Public Class Commesse
 
                 If dv(0).Item("Descrizione") IsNot DBNull.Value Then .Descrizione = dv(0).Item("Descrizione").ToString
                 If dv(0).Item("Cliente") IsNot DBNull.Value Then .Cliente = dv(0).Item("Cliente").ToString
+                If dv(0).Item("DataInizio") IsNot DBNull.Value Then .DataInizio = CDate(dv(0).Item("DataInizio"))
+                If dv(0).Item("DataFine") IsNot DBNull.Value Then .DataFine = CDate(dv(0).Item("DataFine"))
                 If dv(0).Item("Note") IsNot DBNull.Value Then .Note = dv(0).Item("Note").ToString
 
                 Dim OrariFromRow As New List(Of Integer)
@@ -355,6 +357,7 @@ Public Class Commesse
             .Tables.Clear()
             .Dispose()
         End With
+        toreturn = True
 
         Return toreturn
     End Function
@@ -499,9 +502,8 @@ Public Class CommessaClass
     ''' </summary>
     Public ReadOnly Property IsAttiva(ByVal DataConsiderata As Date) As Boolean
         Get
-            ' AndAlso binds tighter than OrElse, so equal start and end dates, including both
-            ' unset, make the job order active on every date.
-            If (Me.DataInizio = Nothing OrElse Me.DataInizio <= DataConsiderata) AndAlso (Me.DataFine = Nothing OrElse Me.DataFine >= DataConsiderata) OrElse Me.DataInizio = Me.DataFine Then Return True
+            ' Equal start and end dates make the job order active on that day only.
+            If (Me.DataInizio = Nothing OrElse Me.DataInizio <= DataConsiderata) AndAlso (Me.DataFine = Nothing OrElse Me.DataFine >= DataConsiderata) OrElse (Me.DataInizio = Me.DataFine AndAlso Me.DataInizio = DataConsiderata) Then Return True
             Return False
         End Get
     End Property

@@ -119,7 +119,7 @@ Public Class CostiRicavi
         If dtCostiRicavi.ContainsKey(DipendenteID) Then
             ' DataView expressions take dates between # signs in month/day/year order. With the
             ' default CommessaID of -1, only general rates can match.
-            Dim SQLQuery As String = "DataDa <= #" & DataValidita.ToString("MM/dd/yyyy") & "# AND (CommessaID = " & CommessaID & " OR CommessaID = -1) AND OrarioID = " & OrarioID
+            Dim SQLQuery As String = "DataDa <= #" & DataValidita.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) & "# AND (CommessaID = " & CommessaID & " OR CommessaID = -1) AND OrarioID = " & OrarioID.ToString(Globalization.CultureInfo.InvariantCulture)
             ' The job order's own rates sort before -1, then the most recent start date wins. Rows
             ' (-1, day 1, 20), (5, day 10, 25) and (5, day 20, 30), queried for job 5 on day 15,
             ' leave the first two, and (5, day 10) comes first, giving a cost of 25.
@@ -147,21 +147,21 @@ Public Class CostiRicavi
     ''' </summary>
     Public Sub Save(ByVal CostiRicaviToSave As List(Of CostoRicavoClass))
         Dim DipendentiChanged As New List(Of Integer)
-        Dim idEliminated As New List(Of Integer)
+        Dim idEliminated As New List(Of String)
         For Each CostoRicavo As CostoRicavoClass In CostiRicaviToSave
             If Not Me.dtCostiRicavi.ContainsKey(CostoRicavo.DipendenteID) Then OpenDataBase(CostoRicavo.DipendenteID)
             If Not DipendentiChanged.Contains(CostoRicavo.DipendenteID) Then DipendentiChanged.Add(CostoRicavo.DipendenteID)
             With Me.dtCostiRicavi(CostoRicavo.DipendenteID)
                 'Cancello i record vecchi
-                If Not idEliminated.Contains(CostoRicavo.ID) AndAlso .Rows.Count > 0 AndAlso CostoRicavo.ID > 0 Then
+                If Not idEliminated.Contains(CostoRicavo.DipendenteID & "_" & CostoRicavo.ID) AndAlso .Rows.Count > 0 AndAlso CostoRicavo.ID > 0 Then
                     For n_row As Integer = .Rows.Count - 1 To 0 Step -1
                         Dim thisRow As DataRow = .Rows(n_row)
                         If CInt(thisRow.Item("ID")) = CostoRicavo.ID Then
                             .Rows.Remove(thisRow)
                         End If
                     Next
-                    ' Recorded so later entries with the same ID skip the removal.
-                    idEliminated.Add(CostoRicavo.ID)
+                    ' Recorded so later entries with the same employee and ID skip the removal.
+                    idEliminated.Add(CostoRicavo.DipendenteID & "_" & CostoRicavo.ID)
                 End If
             End With
             ' An entry marked Elimina has only its old rows removed, so it disappears from the
@@ -201,7 +201,7 @@ Public Class CostiRicavi
 
     ''' <summary>
     ''' Marks every rate row returned for the employee as Elimina and passes them to Save. It then
-    ''' disposes the cached table and deletes the employee's file.
+    ''' disposes and drops the cached table and deletes the employee's file.
     ''' </summary>
     Public Sub DeleteForDipendente(ByVal DipendendteID As Integer)
         Dim CostiRicavi As List(Of CostoRicavoClass) = Me.GetCostiRicavi_ForDipendente(DipendendteID)
@@ -210,6 +210,7 @@ Public Class CostiRicavi
         Next
         Save(CostiRicavi)
         If Me.dtCostiRicavi.ContainsKey(DipendendteID) Then Me.dtCostiRicavi(DipendendteID).Dispose()
+        Me.dtCostiRicavi.Remove(DipendendteID)
         FunzioniFiles.File.Delete(Me.ConfigurazioniSoftware.PercorsoFilesCostiRicavi & DipendendteID.ToString.PadLeft(5, CChar("0")) & ".xml")
     End Sub
 

@@ -154,7 +154,7 @@ Public Class DipendenteClass
         Get
             If (Me.DataAssunzione = Date.MinValue OrElse Me.DataAssunzione <= DataConsiderata) AndAlso (Me.DataLicenziamento = Date.MinValue OrElse Me.DataLicenziamento >= DataConsiderata) Then
                 Return True
-            ElseIf Me.DataAssunzione = Me.DataLicenziamento Then
+            ElseIf Me.DataAssunzione = Me.DataLicenziamento AndAlso Me.DataAssunzione = DataConsiderata Then
                 Return True
             End If
             Return False

@@ -31,10 +31,9 @@ Public Class Dipendenti
 
     ''' <summary>
     ''' The in-memory employee table that every lookup reads. It starts as an empty table, not
-    ''' Nothing. So Load, GetDipendente_ByID and GetContrattiDescrizioni fill it on first use
-    ''' through their row-count test, while GetDipendenteRow and GetDipendente_ByCognomeNome reload
-    ''' only when it is Nothing. LoadTable replaces it with a new table, so references taken before
-    ''' a reload keep pointing at the old one.
+    ''' Nothing. So every lookup fills it on first use through its row-count test. LoadTable
+    ''' replaces it with a new table, so references taken before a reload keep pointing at the old
+    ''' one.
     ''' </summary>
     Private _dtArchivio As New DataTable
     Public Property dtArchivio() As DataTable
@@ -165,7 +164,7 @@ Public Class Dipendenti
     ''' are written to disk by SaveTable. Returns Nothing when no current row has that Codice.
     ''' </summary>
     Public Function GetDipendenteRow(ByVal CodiceDipendente As Integer) As DataRow
-        If dtArchivio Is Nothing Then Me.LoadTable()
+        If dtArchivio Is Nothing OrElse dtArchivio.Rows.Count = 0 Then Me.LoadTable()
 
         Dim v As New DataView(dtArchivio, "Codice = " & CodiceDipendente.ToString, String.Empty, DataViewRowState.CurrentRows)
         With v
@@ -244,7 +243,7 @@ Public Class Dipendenti
     ''' </summary>
     Public Function GetDipendente_ByCognomeNome(ByVal Cognome As String, ByVal Nome As String) As DipendenteClass
 
-        If dtArchivio Is Nothing Then LoadTable()
+        If dtArchivio Is Nothing OrElse dtArchivio.Rows.Count = 0 Then LoadTable()
 
         Dim dip As New DipendenteClass
         Dim v As DataView
@@ -320,10 +319,10 @@ Public Class Dipendenti
                 .Add("Minuti", GetType(Integer))
             End With
 
+            If Me.dtArchivio Is Nothing OrElse Me.dtArchivio.Rows.Count = 0 Then LoadTable()
             With Me.dtArchivio
                 ' OreOrdinarie_0 marks the layout where weekly hours were stored as columns of
-                ' dtArchivio. The migration only sees these columns if dtArchivio was loaded
-                ' before this call.
+                ' dtArchivio.
                 If .Columns.Contains("OreOrdinarie_0") = True Then
                     Dim Ore, Minuti As Integer
                     Dim newR As DataRow
@@ -459,6 +458,7 @@ Public Class Dipendenti
             .Tables.Clear()
             .Dispose()
         End With
+        Return True
     End Function
     ''' <summary>
     ''' Reloads the file, removes every row for this employee, and rewrites the file even when
@@ -599,6 +599,7 @@ Public Class Dipendenti
             .Tables.Clear()
             .Dispose()
         End With
+        Return True
     End Function
     ''' <summary>
     ''' DirectCast to Integer matches the column type set by LoadOrariResiduiTable and kept in the
@@ -751,6 +752,7 @@ Public Class Dipendenti
             .Tables.Clear()
             .Dispose()
         End With
+        Return True
     End Function
     ''' <summary>
     ''' Removes all attachment records for this employee, walking backwards so removals do not skip

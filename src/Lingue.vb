@@ -48,6 +48,7 @@ Public Class Lingue
 
   Public Function LoadDescrizioni() As Dictionary(Of Integer, String)
     Dim Lista As New Dictionary(Of Integer, String)
+    If Not Me.FunzioniFiles.File.TestaEsistenza(Me.FileArchivio) Then Return Lista
     Dim ds As New DataSet
     Dim dtLingue As New DataTable
     Dim dtDescr As New DataTable

@@ -153,10 +153,10 @@ Public Class OrariConfigurazione
     End Function
 
     Public Function GetOrarioConfiguraRow(ByVal CodiceOrarioConfigura As Integer) As DataRow
-        ' Unlike Load, this reloads only when dtArchivio is Nothing. The returned DataRow is
+        ' Like Load, this reloads when dtArchivio is Nothing or empty. The returned DataRow is
         ' the live row of dtArchivio, so edits to it are written by the next SaveTable. No
         ' match returns Nothing.
-        If Me.dtArchivio Is Nothing Then LoadTable()
+        If Me.dtArchivio Is Nothing OrElse Me.dtArchivio.Rows.Count = 0 Then LoadTable()
         Dim dv As New DataView(Me.dtArchivio, "Codice = " & CodiceOrarioConfigura.ToString, String.Empty, DataViewRowState.CurrentRows)
         If dv.Count > 0 Then Return dv.Item(0).Row()
         dv.Dispose()
@@ -171,7 +171,7 @@ Public Class OrariConfigurazione
     Public Function GetOrarioConfigura_ByID(ByVal ID As Double) As OrarioConfigurazioneClass
         If Me.dtArchivio Is Nothing OrElse Me.dtArchivio.Rows.Count = 0 Then LoadTable()
         Dim Orario As New OrarioConfigurazioneClass
-        Dim dv As New DataView(Me.dtArchivio, "Codice = " & ID, String.Empty, DataViewRowState.CurrentRows)
+        Dim dv As New DataView(Me.dtArchivio, "Codice = " & ID.ToString(Globalization.CultureInfo.InvariantCulture), String.Empty, DataViewRowState.CurrentRows)
         If dv.Count > 0 Then
             With Orario
                 .Codice = CDbl(dv(0)("Codice"))

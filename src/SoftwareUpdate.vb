@@ -95,7 +95,7 @@ Public Class SoftwareUpdate
                             Dim SbUrl As New Text.StringBuilder
                             SbUrl.Append("http://" & .Constants.Site.WebUrl & "/it/update.aspx?")
                             SbUrl.Append("p=" & .Constants.Application.NomeSoftware)
-                            SbUrl.Append("&Email=" & .CurrentUser.Mail)
+                            SbUrl.Append("&Email=" & Uri.EscapeDataString(.CurrentUser.Mail))
                             Process.Start(SbUrl.ToString)
                         Else
                             Process.Start("http://" & .Constants.Site.WebUrl & "/downloads2009/updates/" & ConfigurazioniSoftware.Constants.Application.NomeSoftware & ".exe")
@@ -103,6 +103,7 @@ Public Class SoftwareUpdate
                         _HasUpdates = True
                     End If
                 End If
+                aResponse.Close()
 
             End With
             Return True

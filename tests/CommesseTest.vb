@@ -15,6 +15,8 @@ Public Class CommesseTest
         Riga("Descrizione") = "Cantiere Nord"
         Riga("Cliente") = "Alfa Srl"
         Riga("OrariValidi") = "3,5,,7"
+        Riga("DataInizio") = #1/10/2026#
+        Riga("DataFine") = #1/20/2026#
         Commesse.dtArchivio.Rows.Add(Riga)
         Commesse.SaveTable()
 
@@ -24,8 +26,9 @@ Public Class CommesseTest
         Assert.Equal("Sede Aziendale", Lista(0).Descrizione)
         Assert.Equal({3, 5, 7}, Lista(1).OrariValidi)
         Assert.Empty(Lista(1).DipendentiValidi)
-        Assert.Equal("Alfa Srl", Rilette.GetCommessaRow(1)("Cliente"))
+        Assert.Equal("Alfa Srl", NuoveCommesse.GetCommessaRow(1)("Cliente"))
         Assert.Equal("Cantiere Nord", Rilette.GetCommessa_ByCodice(1).Descrizione)
+        Assert.False(Rilette.GetCommessa_ByCodice(1).IsAttiva(#1/25/2026#))
         Assert.Equal({"Alfa Srl"}, Rilette.GetClienti.Cast(Of String))
     End Sub
 
@@ -68,6 +71,9 @@ Public Class CommesseTest
         Assert.False(Commessa.IsAttiva(#1/9/2026#))
         Commessa.DataFine = Nothing
         Assert.True(Commessa.IsAttiva(#12/31/2030#))
+        Commessa.DataFine = Commessa.DataInizio
+        Assert.True(Commessa.IsAttiva(#1/10/2026#))
+        Assert.False(Commessa.IsAttiva(#1/11/2026#))
     End Sub
 
 End Class

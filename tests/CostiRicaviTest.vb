@@ -25,9 +25,22 @@ Public Class CostiRicaviTest
         Lista(1).Elimina = True
         Rilette.Save(Lista)
         Assert.Equal({31.0, 20.0}, NuoviCostiRicavi.GetCostiRicavi_ForDipendente(42).Select(Function(c) c.Costo))
+        Rilette.Save(New List(Of CostoRicavoClass) From {Tariffa(0, -1, #2/1/2026#, 40)})
         Rilette.DeleteForDipendente(42)
         Assert.Empty(Rilette.GetCostiRicavi_ForDipendente(42))
         Assert.Empty(IO.Directory.GetFiles(Configurazione.PercorsoFilesCostiRicavi))
+    End Sub
+
+    <Fact>
+    Public Sub UnoStessoIDSiSostituisceInOgniDipendente()
+        Dim Altra As CostoRicavoClass = Tariffa(1, -1, #1/1/2026#, 50)
+        Altra.DipendenteID = 7
+        NuoviCostiRicavi.Save(New List(Of CostoRicavoClass) From {Tariffa(1, -1, #1/1/2026#, 20), Altra})
+        Dim CostiRicavi As CostiRicavi = NuoviCostiRicavi()
+        Dim Modificate As List(Of CostoRicavoClass) = CostiRicavi.GetCostiRicavi_ForDipendente(42)
+        Modificate.AddRange(CostiRicavi.GetCostiRicavi_ForDipendente(7))
+        CostiRicavi.Save(Modificate)
+        Assert.Equal({50.0}, NuoviCostiRicavi.GetCostiRicavi_ForDipendente(7).Select(Function(c) c.Costo))
     End Sub
 
     <Fact>

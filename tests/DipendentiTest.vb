@@ -30,7 +30,8 @@ Public Class DipendentiTest
         Assert.Equal(#3/1/2020#, Riletti.GetDipendente_ByID(2).DataAssunzione)
         Assert.Equal(2, Riletti.GetDipendente_ByCognomeNome("D'Amico", "Anna").Codice)
         Assert.Equal(0, Riletti.GetDipendente_ByCognomeNome("D'Amico", "Mario").Codice)
-        Assert.Equal("Luca", Riletti.GetDipendenteRow(3)("Nome"))
+        Assert.Equal("Luca", NuoviDipendenti.GetDipendenteRow(3)("Nome"))
+        Assert.Equal(1, NuoviDipendenti.GetDipendente_ByCognomeNome("Rossi", "Mario").Codice)
         Assert.Equal(4, Riletti.GetFreeNumber)
         Assert.Equal({"Full", "Part"}, Riletti.GetContrattiDescrizioni.Cast(Of String))
     End Sub
@@ -44,6 +45,9 @@ Public Class DipendentiTest
         Assert.False(Dipendente(#1/21/2026#))
         Dipendente.DataLicenziamento = Date.MinValue
         Assert.True(Dipendente(#12/31/2030#))
+        Dipendente.DataLicenziamento = Dipendente.DataAssunzione
+        Assert.True(Dipendente(#1/10/2026#))
+        Assert.False(Dipendente(#1/11/2026#))
     End Sub
 
     <Fact>
@@ -76,9 +80,7 @@ Public Class DipendentiTest
         Vecchio.Rows.Add(5, "Rossi", "Mario", 0, 0, 8, 30, 0, 45)
         ScriviTabella(Configurazione.PercorsoFilesDB & "Dipendenti.xml", Vecchio)
 
-        Dim Dipendenti As Dipendenti = NuoviDipendenti()
-        Dipendenti.Load()
-        Dim Ore As List(Of OrarioStandardClass) = Dipendenti.LoadOreStandard(5)
+        Dim Ore As List(Of OrarioStandardClass) = NuoviDipendenti.LoadOreStandard(5)
         Assert.Equal({1, 2}, Ore.Select(Function(o) o.Giorno))
         Assert.Equal({8, 30, 0, 45}, {Ore(0).Ore, Ore(0).Minuti, Ore(1).Ore, Ore(1).Minuti})
         Assert.True(IO.File.Exists(Configurazione.PercorsoFilesDB & "DipendentiOreStandard.xml"))

@@ -14,11 +14,11 @@ Public Class LingueTest
     End Sub
 
     <Fact>
-    Public Sub SenzaFileLeLingueSonoVuoteEITestiMancano()
+    Public Sub SenzaFileLeLingueEITestiSonoVuoti()
         IO.File.Delete(Configurazione.PercorsoFilesXML & "Lingue.xml")
         Dim Lingue As New Lingue With {.ConfigurazioniSoftware = Configurazione}
         Assert.Empty(Lingue.Load)
-        Assert.Throws(Of IO.FileNotFoundException)(Function() Lingue.LoadDescrizioni)
+        Assert.Empty(Lingue.LoadDescrizioni)
     End Sub
 
 End Class

@@ -18,8 +18,9 @@ Public Class OrariConfigurazioneTest
         Riga("HasResiduo") = False
         Orari.dtArchivio.Rows.Add(Riga)
         Orari.SaveTable()
-        Orari.GetOrarioConfiguraRow(1)("HasResiduo") = True
-        Orari.SaveTable()
+        Dim Modificati As OrariConfigurazione = NuoviOrari()
+        Modificati.GetOrarioConfiguraRow(1)("HasResiduo") = True
+        Modificati.SaveTable()
 
         Dim Riletti As OrariConfigurazione = NuoviOrari()
         Assert.Equal("Straordinario", Riletti.GetOrarioConfigura_ByID(1).Descrizione)
