@@ -7,7 +7,7 @@ Public Class CommesseTest
     End Function
 
     <Fact>
-    Public Sub J1_UnaCommessaAggiuntaSiRilegge()
+    Public Sub UnaCommessaAggiuntaSiRilegge()
         Dim Commesse As Commesse = NuoveCommesse()
         Commesse.Load()
         Dim Riga As DataRow = Commesse.dtArchivio.NewRow
@@ -47,7 +47,7 @@ Public Class CommesseTest
     End Sub
 
     <Fact>
-    Public Sub J2_GliAllegatiSalvatiSostituisconoSoloQuelliDellaCommessa()
+    Public Sub GliAllegatiSalvatiSostituisconoSoloQuelliDellaCommessa()
         Dim Commesse As Commesse = NuoveCommesse()
         Commesse.SaveAllegati(1, New List(Of AllegatoCommessaClass) From {New AllegatoCommessaClass With {.Descrizione = "Vecchio", .FileName = "a.pdf"}})
         Commesse.SaveAllegati(2, New List(Of AllegatoCommessaClass) From {New AllegatoCommessaClass With {.Descrizione = "Altra", .FileName = "b.pdf"}})

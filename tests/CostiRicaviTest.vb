@@ -11,7 +11,7 @@ Public Class CostiRicaviTest
     End Function
 
     <Fact>
-    Public Sub J7_LeTariffeSiSalvanoSostituisconoEdEliminano()
+    Public Sub LeTariffeSiSalvanoSostituisconoEdEliminano()
         Dim CostiRicavi As CostiRicavi = NuoviCostiRicavi()
         CostiRicavi.Save(New List(Of CostoRicavoClass) From {Tariffa(1, -1, #1/1/2026#, 20), Tariffa(2, 5, #1/10/2026#, 25), Tariffa(3, 5, #1/20/2026#, 30)})
         Assert.True(IO.File.Exists(Configurazione.PercorsoFilesCostiRicavi & "00042.xml"))

@@ -17,7 +17,7 @@ Public Class DipendentiTest
     End Sub
 
     <Fact>
-    Public Sub J3_UnDipendenteAggiuntoSiRilegge()
+    Public Sub UnDipendenteAggiuntoSiRilegge()
         Dim Dipendenti As Dipendenti = NuoviDipendenti()
         Assert.Empty(Dipendenti.Load())
         Aggiungi(Dipendenti, "Rossi", "Mario", "Full")
@@ -51,7 +51,7 @@ Public Class DipendentiTest
     End Sub
 
     <Fact>
-    Public Sub J4_GliOrariStandardSiSalvanoPerDipendente()
+    Public Sub GliOrariStandardSiSalvanoPerDipendente()
         Dim Dipendenti As Dipendenti = NuoviDipendenti()
         Dipendenti.Load()
         Dipendenti.SaveOreStandard(1, New List(Of OrarioStandardClass) From {
@@ -90,7 +90,7 @@ Public Class DipendentiTest
     End Sub
 
     <Fact>
-    Public Sub J5_GliOrariResiduiSiRileggonoOrdinatiPerDipendente()
+    Public Sub GliOrariResiduiSiRileggonoOrdinatiPerDipendente()
         Dim Dipendenti As Dipendenti = NuoviDipendenti()
         Dipendenti.SaveOrariResidui(1, New List(Of OrarioResiduoClass) From {
             New OrarioResiduoClass With {.DataDa = #2/1/2026#, .DataA = #2/28/2026#, .OrarioCodice = 3, .Ore = 2},
@@ -108,7 +108,7 @@ Public Class DipendentiTest
     End Sub
 
     <Fact>
-    Public Sub J6_GliAllegatiSalvatiSostituisconoSoloQuelliDelDipendente()
+    Public Sub GliAllegatiSalvatiSostituisconoSoloQuelliDelDipendente()
         Dim Dipendenti As Dipendenti = NuoviDipendenti()
         Dipendenti.SaveAllegati(1, New List(Of AllegatoDipendenteClass) From {New AllegatoDipendenteClass With {.Descrizione = "Vecchio", .FileName = "a.pdf"}})
         Dipendenti.SaveAllegati(2, New List(Of AllegatoDipendenteClass) From {New AllegatoDipendenteClass With {.Descrizione = "Patente", .FileName = "b.pdf"}})

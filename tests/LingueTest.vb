@@ -3,7 +3,7 @@ Public Class LingueTest
     Private ReadOnly Configurazione As Configurazioni.ConfigurazioniSoftware = NuovaConfigurazione()
 
     <Fact>
-    Public Sub J8_LeLingueEITestiDellaLinguaDellUtente()
+    Public Sub LeLingueEITestiDellaLinguaDellUtente()
         Dim Lingue As New Lingue With {.ConfigurazioniSoftware = Configurazione}
         Assert.Equal({"ITALIANO", "ENGLISH"}, Lingue.Load.Select(Function(l) l.Descrizione))
         Assert.Equal(2, Lingue.Load(1).ID)

@@ -7,7 +7,7 @@ Public Class OrariConfigurazioneTest
     End Function
 
     <Fact>
-    Public Sub J9_UnTipoDiOrarioAggiuntoEModificatoSiRilegge()
+    Public Sub UnTipoDiOrarioAggiuntoEModificatoSiRilegge()
         Dim Orari As OrariConfigurazione = NuoviOrari()
         Assert.True(Orari.Load.Single.HasDefault)
         Dim Riga As DataRow = Orari.dtArchivio.NewRow

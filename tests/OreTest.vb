@@ -12,7 +12,7 @@ Public Class OreTest
     End Function
 
     <Fact>
-    Public Sub J10_SalvareUnGiornoNeSostituisceLeOre()
+    Public Sub SalvareUnGiornoNeSostituisceLeOre()
         Salva(#1/15/2026#, Ora(1, 2, 0, 8), Ora(2, 2, 3, 2, 30))
         Salva(#1/16/2026#, Ora(1, 2, 0, 4))
         Salva(#1/15/2026#, Ora(1, 2, 0, 6))
@@ -71,7 +71,7 @@ Public Class OreTest
     End Function
 
     <Fact>
-    Public Sub J11_ITotaliDiUnDipendentePortanoCostiERicavi()
+    Public Sub ITotaliDiUnDipendentePortanoCostiERicavi()
         Dim Totali As Dictionary(Of String, OrariTotaliClass) = Ore.GetTotaliForDipendenteCommessa(OreConTariffe, Dipendente:=1, GetCostoRicavo:=True)
         Assert.Equal({"0", "3"}, Totali.Keys)
         With Totali("3")

@@ -37,7 +37,7 @@ Public Class SoftwareUpdateTest
     End Function
 
     <Fact>
-    Public Sub J12_UnControlloForzatoSullaStessaReleaseRegistraLaData()
+    Public Sub UnControlloForzatoSullaStessaReleaseRegistraLaData()
         PuntaAlSito(Configurazione.Constants.Application.Release)
         Assert.False(Controlla(1, ForceCheck:=True))
         Assert.InRange(UltimoControlloSalvato, Now.AddMinutes(-1), Now)
