@@ -16,8 +16,7 @@ Public Class OrariConfigurazione
     Private FunzioniFiles As New FunzioniComuni.GestioneFiles
 
     ''' <summary>
-    ''' FileArchivio builds its path from its own literal, so changing NomeXml does not change
-    ''' which file is read or written.
+    ''' FileArchivio joins this name to PercorsoFilesDB.
     ''' </summary>
     Public Readonly NomeXml As String = "OrariConfigura.xml"
     ''' <summary>
@@ -42,7 +41,7 @@ Public Class OrariConfigurazione
 
     Public ReadOnly Property FileArchivio() As String
         Get
-            Return ConfigurazioniSoftware.PercorsoFilesDB & "OrariConfigura.xml"
+            Return ConfigurazioniSoftware.PercorsoFilesDB & NomeXml
         End Get
     End Property
 
