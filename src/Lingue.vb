@@ -60,7 +60,7 @@ Public Class Lingue
     Dim LinguaSelezionata As String = ""
     Dim dr As DataRow
     Dim drDescr As DataRow
-    For Each dr In DirectCast(dtLingue.Rows, IEnumerable)
+    For Each dr In dtLingue.Rows
       ' Matches the user language case-insensitively. The matching row's Progressivo picks which
       ' Descrizioni column to read, so Progressivo 2 selects column Lingua2.
       If dr("LINGUA").ToString.ToUpper = Me.ConfigurazioniSoftware.CurrentOptions.LinguaUtente.ToUpper() Then
@@ -70,7 +70,7 @@ Public Class Lingue
     Next
     ' With no matching language, the first language column is used.
     If LinguaSelezionata = String.Empty Then LinguaSelezionata = "Lingua1"
-    For Each drDescr In DirectCast(dtDescr.Rows, IEnumerable)
+    For Each drDescr In dtDescr.Rows
       ' Dictionary.Add throws on a repeated key, so Progressivo must be unique in Descrizioni.
       Lista.Add(CInt(drDescr("Progressivo")), drDescr(LinguaSelezionata).ToString)
     Next

@@ -66,7 +66,7 @@ Public Class OrariConfigurazione
           ' finds a Boolean column.
           Me.dtArchivio.Columns.Add("HasDefault",GetType(Boolean))
           Dim dr As DataRow
-          For Each DR In DirectCast(Me.dtArchivio.Rows,IEnumerable)
+          For Each dr In Me.dtArchivio.Rows
               If CInt(dr("Codice")) = 0 Then
                   dr("HasDefault") = True
               Else
@@ -83,7 +83,7 @@ Public Class OrariConfigurazione
                 ' row is False for the two later ones.
                 Me.dtArchivio.Columns.Add("DefinisciGiorni", GetType(Boolean))
                 Dim dr As DataRow
-                For Each DR In DirectCast(Me.dtArchivio.Rows, IEnumerable)
+                For Each dr In Me.dtArchivio.Rows
                     dr("DefinisciGiorni") = False
                 Next
                 ds.WriteXml(Me.FileArchivio, XmlWriteMode.WriteSchema)
@@ -93,7 +93,7 @@ Public Class OrariConfigurazione
             If Not Me.dtArchivio.Columns.Contains("HasResiduo") Then
                 Me.dtArchivio.Columns.Add("HasResiduo", GetType(Boolean))
                 Dim dr As DataRow
-                For Each DR In DirectCast(Me.dtArchivio.Rows, IEnumerable)
+                For Each dr In Me.dtArchivio.Rows
                     dr("HasResiduo") = False
                 Next
                 ds.WriteXml(Me.FileArchivio, XmlWriteMode.WriteSchema)

@@ -88,7 +88,7 @@ Public Class SoftwareUpdate
                 aRequest.Timeout = 10000
                 Dim aResponse As Net.WebResponse = aRequest.GetResponse
 
-                If .Constants.Application.Release <> aResponse.Headers.Get("RELEASE").ToString.Trim Then
+                If .Constants.Application.Release <> aResponse.Headers.Get("RELEASE").Trim Then
                     If MessageBox.Show(.DescrizioniInLingua(140) & Environment.NewLine & .DescrizioniInLingua(141), .DescrizioniInLingua(.Constants.Messages.Attenzione), MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
                         MessageBox.Show(.DescrizioniInLingua(142) & Environment.NewLine & .DescrizioniInLingua(143), .DescrizioniInLingua(.Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                         If .CurrentOptions.LinguaUtente = "ITALIANO" Then
