@@ -309,8 +309,7 @@ Public Class Commesse
         Dim toReturn As New List(Of AllegatoCommessaClass)
 
         Dim dtToReturn As DataTable = Me.LoadAllegatiTable
-        Dim dv As New DataView
-        dv = New DataView(dtToReturn, "CommessaCodice = " & CommessaCodice, String.Empty, DataViewRowState.CurrentRows)
+        Dim dv As New DataView(dtToReturn, "CommessaCodice = " & CommessaCodice, String.Empty, DataViewRowState.CurrentRows)
         Dim NewAllegato As AllegatoCommessaClass
         For Each dvrow As DataRowView In dv
             NewAllegato = New AllegatoCommessaClass
@@ -331,8 +330,6 @@ Public Class Commesse
     ''' removes them all.
     ''' </summary>
     Public Function SaveAllegati(ByVal CommessaCodice As Integer, ByVal Allegati As List(Of AllegatoCommessaClass)) As Boolean
-        Dim toreturn As Boolean
-
         ' Must run before the reload below. DeleteAllegati rewrites the file without this job's
         ' rows, so the reload starts from the pruned data.
         Call Me.DeleteAllegati(CommessaCodice)
@@ -357,9 +354,8 @@ Public Class Commesse
             .Tables.Clear()
             .Dispose()
         End With
-        toreturn = True
 
-        Return toreturn
+        Return True
     End Function
 
     ''' <summary>

@@ -85,15 +85,12 @@ Public Class CostiRicavi
             ' Newest DataDa first, then by ID and by CommessaID. DataDa, ID and CommessaID are
             ' converted without a null check, so they must always be filled in.
             Dim dv As New DataView(dtCostiRicavi(DipendenteID), String.Empty, "DataDa DESC, ID, CommessaID", DataViewRowState.CurrentRows)
-            Dim DataRiga As Date
             For Each dvRow As DataRowView In dv
-                DataRiga = CDate(dvRow.Item("DataDa"))
-
                 Dim NewCostoRicavo As New CostoRicavoClass
                 With dvRow
                     NewCostoRicavo.DipendenteID = DipendenteID
                     NewCostoRicavo.ID = CInt(.Item("ID"))
-                    NewCostoRicavo.DataDa = DataRiga
+                    NewCostoRicavo.DataDa = CDate(.Item("DataDa"))
                     NewCostoRicavo.CommessaID = CInt(.Item("CommessaID"))
 
                     If .Item("OrarioID") IsNot DBNull.Value Then NewCostoRicavo.OrarioID = CDbl(.Item("OrarioID"))

@@ -409,7 +409,6 @@ Public Class Dipendenti
 
         obj = New System.Collections.Generic.List(Of OrarioStandardClass)
         dt = Me.LoadOreStandardTable
-        v = New DataView
 
         v = New DataView(dt, "DipendenteCodice = " & DipendenteCodice, "Giorno, OrarioCodice", DataViewRowState.CurrentRows)
         For Each r In v
@@ -540,7 +539,6 @@ Public Class Dipendenti
 
         obj = New System.Collections.Generic.List(Of OrarioResiduoClass)
         dt = Me.LoadOrariResiduiTable
-        v = New DataView
 
         ' The filter compares DipendenteCodice as a number, e.g. 7 gives "DipendenteCodice = 7".
         v = New DataView(dt, "DipendenteCodice = " & DipendenteCodice, "DataDa, DataA", DataViewRowState.CurrentRows)
@@ -707,7 +705,7 @@ Public Class Dipendenti
         Dim obj As New System.Collections.Generic.List(Of AllegatoDipendenteClass)
         Dim itm As AllegatoDipendenteClass
         Dim dt As DataTable = Me.LoadAllegatiTable
-        Dim v As New DataView
+        Dim v As DataView
 
         v = New DataView(dt, "DipendenteCodice = " & DipendenteCodice, String.Empty, DataViewRowState.CurrentRows)
         For Each r As DataRowView In v

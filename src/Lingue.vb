@@ -26,7 +26,7 @@ Public Class Lingue
     Dim Lista As New List(Of GenericListClass)
     If Me.FunzioniFiles.File.TestaEsistenza(Me.FileArchivio) Then
       Dim ds As New DataSet
-      Dim dt As New DataTable
+      Dim dt As DataTable
       With ds
         .ReadXml(Me.FileArchivio)
         dt = .Tables("Lingue")
@@ -50,8 +50,8 @@ Public Class Lingue
     Dim Lista As New Dictionary(Of Integer, String)
     If Not Me.FunzioniFiles.File.TestaEsistenza(Me.FileArchivio) Then Return Lista
     Dim ds As New DataSet
-    Dim dtLingue As New DataTable
-    Dim dtDescr As New DataTable
+    Dim dtLingue As DataTable
+    Dim dtDescr As DataTable
     With ds
       .ReadXml(Me.FileArchivio)
       dtLingue = .Tables("Lingue")

@@ -114,7 +114,7 @@ Public Class OrariConfigurazione
         If Me.dtArchivio Is Nothing OrElse Me.dtArchivio.Rows.Count = 0 Then LoadTable()
         Me.OrariConfigura_List.Clear()
         Dim Lista As New List(Of OrarioConfigurazioneClass)
-        Dim dv As New DataView()
+        Dim dv As DataView
         If OrderBy.Length = 0 Then OrderBy = ConfigurazioniSoftware.CurrentOptions.OrariOrdineVisualizza
         Dim StringSelect As String = String.Empty
         ' The Boolean column name alone serves as the filter expression, keeping only rows
