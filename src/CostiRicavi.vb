@@ -200,24 +200,24 @@ Public Class CostiRicavi
     ''' Marks every rate row returned for the employee as Elimina and passes them to Save. It then
     ''' disposes and drops the cached table and deletes the employee's file.
     ''' </summary>
-    Public Sub DeleteForDipendente(ByVal DipendendteID As Integer)
-        Dim CostiRicavi As List(Of CostoRicavoClass) = Me.GetCostiRicavi_ForDipendente(DipendendteID)
+    Public Sub DeleteForDipendente(ByVal DipendenteID As Integer)
+        Dim CostiRicavi As List(Of CostoRicavoClass) = Me.GetCostiRicavi_ForDipendente(DipendenteID)
         For Each Costo_Ricavo As CostoRicavoClass In CostiRicavi
             Costo_Ricavo.Elimina = True
         Next
         Save(CostiRicavi)
-        If Me.dtCostiRicavi.ContainsKey(DipendendteID) Then Me.dtCostiRicavi(DipendendteID).Dispose()
-        Me.dtCostiRicavi.Remove(DipendendteID)
-        FunzioniFiles.File.Delete(Me.ConfigurazioniSoftware.PercorsoFilesCostiRicavi & DipendendteID.ToString.PadLeft(5, CChar("0")) & ".xml")
+        If Me.dtCostiRicavi.ContainsKey(DipendenteID) Then Me.dtCostiRicavi(DipendenteID).Dispose()
+        Me.dtCostiRicavi.Remove(DipendenteID)
+        FunzioniFiles.File.Delete(Me.ConfigurazioniSoftware.PercorsoFilesCostiRicavi & DipendenteID.ToString.PadLeft(5, CChar("0")) & ".xml")
     End Sub
 
     ''' <summary>
     ''' Returns one more than the highest ID in the employee's cached table: IDs 2 and 9 give 10. It
     ''' does not open the file, so OpenDataBase must run first, or 1 is returned.
     ''' </summary>
-    Public Function FindFreeCode(ByVal DipendendteID As Integer) As Integer
-        If dtCostiRicavi.ContainsKey(DipendendteID) AndAlso dtCostiRicavi(DipendendteID).Rows.Count > 0 Then
-            Dim dv As New DataView(dtCostiRicavi(DipendendteID), String.Empty, "ID DESC", DataViewRowState.CurrentRows)
+    Public Function FindFreeCode(ByVal DipendenteID As Integer) As Integer
+        If dtCostiRicavi.ContainsKey(DipendenteID) AndAlso dtCostiRicavi(DipendenteID).Rows.Count > 0 Then
+            Dim dv As New DataView(dtCostiRicavi(DipendenteID), String.Empty, "ID DESC", DataViewRowState.CurrentRows)
             Return CInt(dv.Item(0).Row("ID")) + 1
         Else
             Return 1

@@ -96,7 +96,7 @@ Public Class Ore
                         Dim aGiorni As Double = 0 : Dim aOre As Integer = 0 : Dim aMinuti As Integer = 0
                         If aRiga("Giorni") Is DBNull.Value = False Then aGiorni = CDbl(aRiga("Giorni"))
                         If aRiga("Ore") Is DBNull.Value = False Then aOre = CInt(aRiga("Ore"))
-                        If aRiga("MInuti") Is DBNull.Value = False Then aMinuti = CInt(aRiga("Minuti"))
+                        If aRiga("Minuti") Is DBNull.Value = False Then aMinuti = CInt(aRiga("Minuti"))
                         If OnlyMoreThanZero = True Then
                             If aGiorni <= 0 AndAlso aOre <= 0 AndAlso aMinuti <= 0 Then Continue For
                         End If
