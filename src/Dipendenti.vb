@@ -122,7 +122,7 @@ Public Class Dipendenti
         End If
 
 
-        Dim arr As New System.Collections.Generic.List(Of DipendenteClass)
+        Dim ListaDipendenti As New System.Collections.Generic.List(Of DipendenteClass)
         If dtArchivio.Rows.Count > 0 Then
             ' An empty sort string falls back to Codice ascending.
             If OrderBy.Length = 0 Then OrderBy = "Codice"
@@ -148,7 +148,7 @@ Public Class Dipendenti
                     If r.Item("AutorizzazioneSubAppalto") IsNot DBNull.Value Then d.AutorizzazioneSubAppalto = r.Item("AutorizzazioneSubAppalto").ToString
                     If r.Item("GeneralitaCommittente") IsNot DBNull.Value Then d.GeneralitaCommittente = r.Item("GeneralitaCommittente").ToString
 
-                    arr.Add(d)
+                    ListaDipendenti.Add(d)
 
                 Next
 
@@ -156,7 +156,7 @@ Public Class Dipendenti
             v.Dispose()
         End If
 
-        Return arr
+        Return ListaDipendenti
     End Function
 
     ''' <summary>
@@ -401,13 +401,13 @@ Public Class Dipendenti
     ''' this call only, so it is disposed at the end.
     ''' </summary>
     Public Function LoadOreStandard(ByVal DipendenteCodice As Double) As System.Collections.Generic.List(Of OrarioStandardClass)
-        Dim obj As System.Collections.Generic.List(Of OrarioStandardClass)
+        Dim OreStandard As System.Collections.Generic.List(Of OrarioStandardClass)
         Dim itm As OrarioStandardClass
         Dim dt As DataTable
         Dim v As DataView
         Dim r As DataRowView
 
-        obj = New System.Collections.Generic.List(Of OrarioStandardClass)
+        OreStandard = New System.Collections.Generic.List(Of OrarioStandardClass)
         dt = Me.LoadOreStandardTable
 
         v = New DataView(dt, "DipendenteCodice = " & DipendenteCodice, "Giorno, OrarioCodice", DataViewRowState.CurrentRows)
@@ -419,13 +419,13 @@ Public Class Dipendenti
             itm.Ore = DirectCast(r.Item("Ore"), Integer)
             itm.Minuti = DirectCast(r.Item("Minuti"), Integer)
 
-            obj.Add(itm)
+            OreStandard.Add(itm)
         Next
 
         If Not v Is Nothing Then v.Dispose()
         If Not dt Is Nothing Then dt.Dispose()
 
-        Return obj
+        Return OreStandard
     End Function
     ''' <summary>
     ''' Replaces all of this employee's rows. DeleteOreStandard first writes the file without them,
@@ -531,13 +531,13 @@ Public Class Dipendenti
     ''' leave the OrarioResiduoClass defaults.
     ''' </summary>
     Public Function LoadOrariResidui(ByVal DipendenteCodice As Integer) As System.Collections.Generic.List(Of OrarioResiduoClass)
-        Dim obj As System.Collections.Generic.List(Of OrarioResiduoClass)
+        Dim OrariResidui As System.Collections.Generic.List(Of OrarioResiduoClass)
         Dim itm As OrarioResiduoClass
         Dim dt As DataTable
         Dim v As DataView
         Dim r As DataRowView
 
-        obj = New System.Collections.Generic.List(Of OrarioResiduoClass)
+        OrariResidui = New System.Collections.Generic.List(Of OrarioResiduoClass)
         dt = Me.LoadOrariResiduiTable
 
         ' The filter compares DipendenteCodice as a number, e.g. 7 gives "DipendenteCodice = 7".
@@ -554,13 +554,13 @@ Public Class Dipendenti
                 If r.Item("Minuti") IsNot DBNull.Value Then .Minuti = r.Item("Minuti")
             End With
 
-            obj.Add(itm)
+            OrariResidui.Add(itm)
         Next
 
         If Not v Is Nothing Then v.Dispose()
         If Not dt Is Nothing Then dt.Dispose()
 
-        Return obj
+        Return OrariResidui
     End Function
     ''' <summary>
     ''' Uses the same replace-all pattern as SaveOreStandard: delete and write, then reload, append
@@ -702,7 +702,7 @@ Public Class Dipendenti
     ''' sort. Rows with a null Descrizione or FileName leave that property at its default.
     ''' </summary>
     Public Function LoadAllegati(ByVal DipendenteCodice As Double) As System.Collections.Generic.List(Of AllegatoDipendenteClass)
-        Dim obj As New System.Collections.Generic.List(Of AllegatoDipendenteClass)
+        Dim Allegati As New System.Collections.Generic.List(Of AllegatoDipendenteClass)
         Dim itm As AllegatoDipendenteClass
         Dim dt As DataTable = Me.LoadAllegatiTable
         Dim v As DataView
@@ -715,13 +715,13 @@ Public Class Dipendenti
                 If r.Item("FileName") IsNot DBNull.Value Then .FileName = r.Item("FileName").ToString
             End With
 
-            obj.Add(itm)
+            Allegati.Add(itm)
         Next
 
         If Not v Is Nothing Then v.Dispose()
         If Not dt Is Nothing Then dt.Dispose()
 
-        Return obj
+        Return Allegati
     End Function
     ''' <summary>
     ''' Replaces the employee's attachment records: DeleteAllegati writes the file without them,
